@@ -177,7 +177,7 @@ namespace WebSvcTester
                 }
                 // Looking up the default namesapce causes an exception to be thrown when it isn't defined
                 // we need to catch that case so we can covey a better error message.
-                catch (System.Xml.Xsl.XsltException xe)
+                catch (System.Xml.XPath.XPathException xe)
                 {
                     String errMessage = "";
                     // Relies on the exact wording of the framework's exception message. If that
