@@ -616,6 +616,7 @@ namespace WebSvcTester
 
                 // Get the return si we know what to display
                 mDef.returnType = mInfo.ReturnType.FullName;
+                mDef.hasReturnValue = (typeof(void) != mInfo.ReturnType);
             }
         }
 
