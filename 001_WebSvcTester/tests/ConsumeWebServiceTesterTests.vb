@@ -10,9 +10,10 @@ Public Class ConsumeWebServiceTesterTests
     Private Const CapturePathKey As String = "Software\Microsoft\Network Monitor\Configuration\Default\General\CapturePath"
     Private Const OpenCommandKey As String = "SOFTWARE\classes\Applications\netmon.exe\shell\open\command"
 
-    ' The stand-in netmon.exe is copied beside the tests
-    Private ReadOnly testFolder As String = AppDomain.CurrentDomain.BaseDirectory
-    Private ReadOnly netmonFolder As String = testFolder.TrimEnd("/"c) & "\"
+    ' The stand-in netmon.exe is copied beside the tests. The test host gives this folder with or
+    ' without a trailing slash, and the tester adds file names to a folder ending in a backslash.
+    Private ReadOnly testFolder As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c)
+    Private ReadOnly netmonFolder As String = testFolder & "\"
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Registry.CurrentUser.DeleteSubKeyTree(CapturePathKey, False)
