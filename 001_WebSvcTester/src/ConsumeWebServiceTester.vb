@@ -101,9 +101,10 @@ Public Class ConsumeWebServiceTester
                 intVal1 += 12
                 intVal2 = stSoap.IndexOf(" ", intVal1)
                 strSoap = stSoap.Substring(intVal1, (intVal2 - intVal1))
-                ' Skips `xmlns="`.
+                ' Skips `xmlns="`. The namespace ends at its closing quote, whether or not the
+                ' element has parameters.
                 intVal1 = stSoap.IndexOf("xmlns", intVal1) + 7
-                intVal2 = stSoap.IndexOf(" />", intVal1) - 1
+                intVal2 = stSoap.IndexOf("""", intVal1)
                 strWS = stSoap.Substring(intVal1, (intVal2 - intVal1))
             End If
 
