@@ -128,9 +128,9 @@ Public Class ConsumeWebServiceTester
                     types = asm.GetTypes()
                     For Each asmType In types
                         If (asmType.IsPublic = True) Then
-                            ' GetMethods() without flags returns only public methods, inherited
-                            ' ones included.
-                            methods = asmType.GetMethods()
+                            ' Only the type's own methods count, since every public type inherits
+                            ' public methods such as ToString from Object.
+                            methods = asmType.GetMethods(BindingFlags.DeclaredOnly Or BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.Static)
                             For Each method In methods
                                 If (method.IsPublic = True) Then
                                     methodTest = True
