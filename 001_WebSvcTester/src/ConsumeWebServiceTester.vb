@@ -35,6 +35,7 @@ Public Class ConsumeWebServiceTester
             Dim net As String
             If Not key Is Nothing Then
                 net = key.GetValue("Net", "1")
+                key.Close()
             Else
                 net = 1
             End If
@@ -45,11 +46,13 @@ Public Class ConsumeWebServiceTester
             key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(REG_CURRENTUSER_NETMON_PATH, False)
             If Not key Is Nothing Then
                 strNMPath = key.GetValue("", "")
+                key.Close()
             End If
             If strNMPath = "" Then
                 key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(REG_SERVER_NETMON_PATH)
                 If Not key Is Nothing Then
                     strNMPath = key.GetValue("", "")
+                    key.Close()
                 End If
                 If strNMPath = "" Then
                     result = 2
