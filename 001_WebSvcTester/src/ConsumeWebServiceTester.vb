@@ -195,7 +195,7 @@ Public Class ConsumeWebServiceTester
     Private Function File2String(ByVal fname As String) As String
         Dim fi As New FileInfo(fname)
         Dim thebuf As Byte()
-        ReDim thebuf(fi.Length)
+        ReDim thebuf(fi.Length - 1)
         Dim fs As FileStream = File.OpenRead(fname)
         fs.Read(thebuf, 0, thebuf.Length)
         fs.Close()
