@@ -215,9 +215,10 @@ namespace WebSvcTester
                     // Try to find  a SOAP port
                     foreach (XmlNode port in ports)
                     {
-                        // Reset for each port so that an address left over from a rejected port
-                        // cannot carry over to the next one.
+                        // Reset for each port so that an address or protocol left over from a
+                        // rejected port cannot carry over to the next one.
                         addressUri = null;
+                        protocol = "";
 
                         // try SOAP bindings
                         if (soapNsPrefix.Length > 0)
