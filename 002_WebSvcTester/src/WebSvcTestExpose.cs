@@ -621,21 +621,16 @@ namespace WebSvcTester
             }
         }
 
-        // needed since the response stream can't be seeked.  I copied the stream to a string then to the memory stream 
+        // needed since the response stream can't be seeked.  I copied the stream to the memory stream 
         // can use the memory stream that allows seeking
         private MemoryStream StreamToMemoryStream(Stream WSDLStream)
         {
-            // Reads the response as text and re-encodes it as UTF-8. The initial capacity is a
-            // character count and only a hint, since Write grows the stream as needed.
-            StreamReader wsdlStreamReader = new StreamReader(WSDLStream);
+            // Copies the response bytes unchanged, so the XML readers decode them by the
+            // document's own byte order mark or encoding declaration.
+            MemoryStream memStream = new MemoryStream();
 
-            String wsdlStreamString = wsdlStreamReader.ReadToEnd();
-
-            MemoryStream memStream = new MemoryStream(wsdlStreamString.Length);
-
-            // Copy the reader to a stream
-            byte[] charArray = Encoding.UTF8.GetBytes(wsdlStreamString);
-            memStream.Write(charArray, 0, charArray.Length);
+            // Copy the response to a stream
+            WSDLStream.CopyTo(memStream);
             memStream.Position = 0;
 
             return memStream;
