@@ -79,9 +79,15 @@ namespace WebSvcTester
             // The response stream cannot seek, so it is copied into memory first. After that the
             // network stream can be closed, and proxy generation can read the same bytes again
             // later.
-            MemoryStream memStream = StreamToMemoryStream(WSDLStream);
-
-            WSDLStream.Close();
+            MemoryStream memStream;
+            try
+            {
+                memStream = StreamToMemoryStream(WSDLStream);
+            }
+            finally
+            {
+                WSDLStream.Close();
+            }
 
             try
             {
