@@ -600,7 +600,7 @@ namespace WebSvcTester
                     Int32 cnt = 0;
                     foreach (SoapHeaderAttribute ha in headerAttributes)
                     {
-                        if (ha.Required && (ha.Direction.Equals(SoapHeaderDirection.In)))
+                        if (ha.Required && (0 != (ha.Direction & SoapHeaderDirection.In)))
                         {
                             cnt++;
                         }
@@ -613,7 +613,7 @@ namespace WebSvcTester
                         cnt = 0;
                         foreach (SoapHeaderAttribute ha in headerAttributes)
                         {
-                            if (ha.Required && (ha.Direction.Equals(SoapHeaderDirection.In)))
+                            if (ha.Required && (0 != (ha.Direction & SoapHeaderDirection.In)))
                             {
                                 mDef.soapHeaders[cnt++] = ha.MemberName;
                             }
