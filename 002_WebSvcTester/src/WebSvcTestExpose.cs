@@ -909,7 +909,7 @@ namespace WebSvcTester
 						<Table>
 							<CompanyName>ValleRel, LLC</CompanyName>
 							<CompanyURL>http://www.vallerel.example</CompanyURL>
-							<ContactName>Jane Doe</ContactName>
+							<Contact>Jane Doe</Contact>
 							<ContactEmail>jdoe@vallerel.example</ContactEmail>
 							<ApplicationName>WebServerTester</ApplicationName>
 						</Table>
