@@ -149,15 +149,13 @@ namespace WebSvcTester
 
             if (rhsCast.hasParameters)
             {
-                // The names are swapped here: lhsCount holds rhs's count and rhsCount holds this
-                // instance's count. As a result the subtraction below comes out as this minus rhs.
-                lhsCount = rhsCast.parameters.Length;
+                rhsCount = rhsCast.parameters.Length;
             }
             if (this.hasParameters)
             {
-                rhsCount = this.parameters.Length;
+                lhsCount = this.parameters.Length;
             }
-            Int32 result = rhsCount - lhsCount;
+            Int32 result = lhsCount - rhsCount;
 
             if (result < 0)
             {
