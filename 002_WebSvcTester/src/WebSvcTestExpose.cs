@@ -916,9 +916,9 @@ namespace WebSvcTester
 						</NewDataSet>";
 
 
-                            byte[] charArray = Encoding.UTF8.GetBytes(dsText);
-                            MemoryStream xmlDataSetStream = new MemoryStream(charArray.Length);
-                            xmlDataSetStream.Write(charArray, 0, charArray.Length);
+                            byte[] dsBytes = Encoding.UTF8.GetBytes(dsText);
+                            MemoryStream xmlDataSetStream = new MemoryStream(dsBytes.Length);
+                            xmlDataSetStream.Write(dsBytes, 0, dsBytes.Length);
                             xmlDataSetStream.Position = 0;
 
                             DataSet ds = new DataSet();
